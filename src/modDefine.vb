@@ -362,4 +362,51 @@ Module modDefine
     Public Target As Short
     Public TargetType As Short
     Public TmpTarget As Short
+
+    ''' <summary>
+    ''' Audio types of the transmitters, valued as the TARGET_ codes; TargetType holds one.
+    ''' </summary>
+    Public Enum AUDIO_TYPE As Short
+        eFM = 1
+        eFMJPN = 2
+        eAM = 3
+        eTV = 4
+        eTVMono = 5
+        eAMFM = 6
+        eDT = 9
+        eAMTV = 10
+        eAMSG = 14
+    End Enum
+
+    ''' <summary>
+    ''' B01 and B01N_MNT are the first and second version units; the readers pick their images by
+    ''' it.
+    ''' </summary>
+    Public Enum UPDATE_TARGET As Short
+        MAIN
+        SUB_CPU
+        CPU
+        B01 = TARGET_DWT_B01N
+        B01N_MNT = TARGET_DWT_B01N_ISO
+    End Enum
+
+    Public Enum UPDATE_TYPE_DWT_B01N As Integer
+        B01N_CPU = TYPE_MAIN_CPU
+        B01_RM = TYPE_RM_CPU
+    End Enum
+
+    Public Enum UPDATE_TYPE_DWT_B01N_Channel_Plan As Integer
+        CE21_27 = TYPE_CH_PLAN_CE2127
+        CE33_38 = TYPE_CH_PLAN_CE3338
+        CE42_48 = TYPE_CH_PLAN_CE4248
+        U14_25 = TYPE_CH_PLAN_U1424
+        U30_41 = TYPE_CH_PLAN_U3040
+        U42_51 = TYPE_CH_PLAN_U4250
+        JB = TYPE_CH_PLAN_JB
+        CN29_35 = TYPE_CH_PLAN_CN2935
+        WL = TYPE_CH_PLAN_J_WL
+        WM = TYPE_CH_PLAN_J_WM
+        WH = TYPE_CH_PLAN_J_WH
+        S1_2G = TYPE_CH_PLAN_J_1_2G
+    End Enum
 End Module
