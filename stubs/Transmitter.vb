@@ -67,16 +67,20 @@ Public Class Transmitter
     End Sub
 
     ''' <summary>
-    ''' Answers the frames that arrive on port until it is closed.
+    ''' Answers the frames that arrive on port until the line ends.
     ''' </summary>
     Public Sub Serve(ByVal port As SerialPort)
         Dim header(3) As Byte
         Dim args() As Byte
         Dim payload() As Byte
         Dim reply() As Byte
+        Dim first As Integer
 
         Do
-            If port.ReadByte() = &H2 Then
+            first = port.ReadByte()
+            If first = -1 Then
+                Return
+            ElseIf first = &H2 Then
                 header = ReadBytes(port, 4)
                 args = ReadBytes(port, ArgLength(header(2), header(3), header(0) * 256 + header(1)))
                 payload = Answer(header(2), header(3), args)
