@@ -62,8 +62,13 @@ Public Class Transmitter
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Takes the port away, as when the unit is unplugged.
+    ''' </summary>
     Public Sub Unregister()
-        Registry.LocalMachine.DeleteSubKeyTree(USB_ROOT & UsbPath.TrimEnd("\"c))
+        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(USB_ROOT & UsbPath & "1\Device Parameters", True)
+            key.DeleteValue("PortName")
+        End Using
     End Sub
 
     ''' <summary>

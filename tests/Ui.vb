@@ -41,8 +41,11 @@ Module Ui
                                                     Next
                                                 End Sub
                         closer.Start()
-                        job()
-                        closer.Dispose()
+                        Try
+                            job()
+                        Finally
+                            closer.Dispose()
+                        End Try
                     End Sub)
         Return box
     End Function
