@@ -84,10 +84,6 @@ Partial Class FrmMain
         Me.LblProgress.Name = "LblProgress"
         Me.LblProgress.Size = New System.Drawing.Size(296, 40)
         '
-        'SerialPort1
-        '
-        Me.SerialPort1.BaudRate = 38400
-        '
         'TimTimeout
         '
         Me.TimTimeout.Interval = 1000

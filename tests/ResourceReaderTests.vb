@@ -1,6 +1,3 @@
-Imports System.Globalization
-Imports System.Reflection
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class ResourceReaderTests

@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Threading
-
 ''' <summary>
 ''' Runs the updater's form on a thread of its own, as the program does, and the jobs on that
 ''' thread. A box that a job shows is modal: its text is taken and the box closed.
