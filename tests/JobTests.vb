@@ -118,6 +118,21 @@ Public Class JobTests
         End Using
     End Sub
 
+    <Fact>
+    Sub ACallThatGetsNoAnswerTimesOutAndClosesThePort()
+        Dim answers As New List(Of Boolean)
+
+        Using line As New StandInLine(1, {CH_PLAN_CE21}, serving:=False)
+            Ui.Run(Sub()
+                       answers.Add(GetUseComNo(TargetType, strSelectComPort))
+                       answers.Add(PortOpen(ParityNONE, 1))
+                       answers.Add(SubPageReadMainEepRom(0, New Byte(7) {}))
+                       answers.Add(DWT_B01N_Updater_for_User.My.MyProject.Forms.FrmMain.SerialPort1.IsOpen)
+                   End Sub)
+        End Using
+        Assert.Equal({True, True, False, False}, answers)
+    End Sub
+
     <Theory>
     <InlineData(MSG_COMPLETE_DWT_B01N_ISO, "Firmware of DWT-B01N was updated to 2.04.")>
     <InlineData(MSG_ERR_DESTINATION, "Unknown destination was detected.")>

@@ -64,7 +64,10 @@ Class StandInLine
     Private ReadOnly port As SerialPort
     Private ReadOnly server As Thread
 
-    Sub New(ByVal model As Integer, ByVal codes() As Byte, Optional ByVal broken As Boolean = False)
+    ''' <summary>
+    ''' With serving False, nothing answers on the far end.
+    ''' </summary>
+    Sub New(ByVal model As Integer, ByVal codes() As Byte, Optional ByVal broken As Boolean = False, Optional ByVal serving As Boolean = True)
         Directory.CreateDirectory(folder)
         socat = Process.Start("socat", String.Format("pty,raw,echo=0,link={0}/transmitter pty,raw,echo=0,link={0}/updater", folder))
         Do Until File.Exists(folder & "/updater")
@@ -74,7 +77,9 @@ Class StandInLine
         port = New SerialPort(folder & "/transmitter", 38400)
         port.Open()
         Unit.Register(folder & "/updater")
-        server = New Thread(Sub() Unit.Serve(port))
+        server = New Thread(Sub()
+                                If serving Then Unit.Serve(port)
+                            End Sub)
         server.IsBackground = True
         server.Start()
     End Sub
