@@ -93,16 +93,18 @@ Module modPort
     Public Function CheckDestination(ByVal sComNo As String, ByVal Array1() As Integer, ByRef strBandcode As String) As Boolean
         Dim code As Byte
         Dim band As String = ""
+        Dim found As String
         Dim i As Integer
 
         For i = 0 To UBound(Array1)
             If Not SubSendReadEepromPage_Destination(TargetType, Array1(i), code) Then
                 Return False
             End If
-            If GetBandcode(code) = "" Or (i > 0 And GetBandcode(code) <> band) Then
+            found = GetBandcode(code)
+            If found = "" Or (i > 0 And found <> band) Then
                 Return False
             End If
-            band = GetBandcode(code)
+            band = found
         Next
 
         strBandcode = band
