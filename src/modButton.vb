@@ -257,8 +257,9 @@ JobJump:
                 Exit Sub
         End Select
 ' Unexpected runtime errors and checked failures share this cleanup. A runtime error reports
-' whatever iRet holds at that moment, which is 0 if no code has been set yet.
+' 102, as a failed step does.
 Err_:
+        iRet = 102
 JOBERR:
         PortClose()
         'ポートを閉じる

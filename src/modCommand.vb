@@ -1322,7 +1322,7 @@ L0:
         On Error GoTo L1
 
         'ページデータ送信
-        bin(0) = &H2 : bin(1) = &H0 : bin(2) = &H2 : bin(3) = &H5
+        bin(0) = &H2 : bin(1) = &H0 : bin(2) = &H5 : bin(3) = &H5
         bin(4) = &H1
 
         ' pageTopAdr is a page number; times 100h it becomes the byte address, e.g. page 2 gives

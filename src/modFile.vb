@@ -139,6 +139,17 @@ Module modFile
                     ' a is the byte count. CurrentAddress is the record's 16-bit address, and it
                     ' is range-checked before any byte is stored.
                     a = Val("&H" & Mid(tmp, 2, 2) & "&")
+                    ' A record that starts in another page first commits the partial page, which
+                    ' starts PageDataIndex bytes before CurrentAddress.
+                    If PageDataIndex <> 0 And (Val("&H" & Mid(tmp, 4, 4) & "&") And Not &H1F) <> CurrentAddress - PageDataIndex Then
+                        Eeprom(UBound(Eeprom)).PageStartAddress = OffsetAddress * &H10000 + CurrentAddress - PageDataIndex
+                        For b = 0 To UBound(PageDataEeprom)
+                            Eeprom(UBound(Eeprom)).data(b) = PageDataEeprom(b)
+                            PageDataEeprom(b) = &HFF
+                        Next
+                        ReDim Preserve Eeprom(UBound(Eeprom) + 1)
+                        Eeprom(UBound(Eeprom)).Initialize()
+                    End If
                     CurrentAddress = Val("&H" & Mid(tmp, 4, 4) & "&")
                     If tgt = UPDATE_TARGET.MAIN Or tgt = UPDATE_TARGET.SUB_CPU Or tgt = UPDATE_TARGET.CPU Then
                         If CurrentAddress < &H200 Or CurrentAddress > &HFFF Then
@@ -391,10 +402,19 @@ HError:
                 Case 0
                     BitData = Val("&H" & Mid(tmp, 2, 2) & "&")
 
+                    If PageDataIndex <> 0 And (Val("&H" & Mid(tmp, 4, 4) & "&") And Not &HFF) <> CurrentAddress - PageDataIndex Then
+                        FlashRom(UBound(FlashRom)).PageStartAddress = OffsetAddress * &H10000 + CurrentAddress - PageDataIndex
+                        For j = 0 To UBound(PageData)
+                            FlashRom(UBound(FlashRom)).data(j) = PageData(j)
+                            PageData(j) = &HFF
+                        Next
+                        ReDim Preserve FlashRom(UBound(FlashRom) + 1)
+                        FlashRom(UBound(FlashRom)).Initialize()
+                    End If
                     CurrentAddress = Val("&H" & Mid(tmp, 4, 4) & "&")
-                    ' The low byte picks the slot in the page buffer. A page is committed only
-                    ' when the buffer fills or at the end record, so records are expected in
-                    ' ascending address order.
+                    ' The low byte picks the slot in the page buffer. A page is committed when the
+                    ' buffer fills, when a record starts in another page, or at the end record, so
+                    ' records are expected in ascending address order.
                     PageDataIndex = Val("&H" & Mid(tmp, 4, 4) & "&") And &HFF
 
                     For i = 0 To BitData - 1

@@ -81,24 +81,28 @@ Public Class Transmitter
         Dim reply() As Byte
         Dim first As Integer
 
-        Do
-            first = port.ReadByte()
-            If first = -1 Then
-                Return
-            ElseIf first = &H2 Then
-                header = ReadBytes(port, 4)
-                args = ReadBytes(port, ArgLength(header(2), header(3), header(0) * 256 + header(1)))
-                payload = Answer(header(2), header(3), args)
-                reply = New Byte(3 + If(payload Is Nothing, 0, payload.Length)) {}
-                reply(0) = &H2
-                reply(3) = If(payload Is Nothing, NAK, ACK)
-                reply(1) = (reply.Length - 3) \ 256
-                reply(2) = (reply.Length - 3) Mod 256
-                If payload IsNot Nothing Then payload.CopyTo(reply, 4)
-                Console.WriteLine("{0:X2} {1:X2} {2}: {3}", header(2), header(3), BitConverter.ToString(args, 0, Math.Min(args.Length, 3)), If(payload Is Nothing, "NAK", "ACK"))
-                port.Write(reply, 0, reply.Length)
-            End If
-        Loop
+        Try
+            Do
+                first = port.ReadByte()
+                If first = -1 Then
+                    Return
+                ElseIf first = &H2 Then
+                    header = ReadBytes(port, 4)
+                    args = ReadBytes(port, ArgLength(header(2), header(3), header(0) * 256 + header(1)))
+                    payload = Answer(header(2), header(3), args)
+                    reply = New Byte(3 + If(payload Is Nothing, 0, payload.Length)) {}
+                    reply(0) = &H2
+                    reply(3) = If(payload Is Nothing, NAK, ACK)
+                    reply(1) = (reply.Length - 3) \ 256
+                    reply(2) = (reply.Length - 3) Mod 256
+                    If payload IsNot Nothing Then payload.CopyTo(reply, 4)
+                    Console.WriteLine("{0:X2} {1:X2} {2}: {3}", header(2), header(3), BitConverter.ToString(args, 0, Math.Min(args.Length, 3)), If(payload Is Nothing, "NAK", "ACK"))
+                    port.Write(reply, 0, reply.Length)
+                End If
+            Loop
+        Catch ex As OverflowException
+            ' A byte of -1 within a frame: the line ended.
+        End Try
     End Sub
 
     Private Shared Function ReadBytes(ByVal port As SerialPort, ByVal count As Integer) As Byte()
@@ -122,7 +126,7 @@ Public Class Transmitter
                 Return 2 + 32 + 1
             Case &H308
                 Return 2 + 8
-            Case &H101, &H501, &H504
+            Case &H101, &H504
                 Return 3
             Case &H103, &H203, &H503
                 Return 3 + 256

@@ -69,6 +69,20 @@ Public Class ResourceReaderTests
     End Sub
 
     <Fact>
+    Sub ARecordInAnotherPageCommitsThePartialPageFirst()
+        Using New Image(":01020500AA4E" & vbLf & ":01024100BB01" & vbLf & ":00000001FF" & vbLf)
+            Assert.True(Read_Resource_Channel_Plan(UPDATE_TARGET.B01, UPDATE_TYPE_DWT_B01N_Channel_Plan.CE21_27))
+            Assert.Equal({&H200, &H240}, Eeprom.Select(Function(page) page.PageStartAddress))
+            Assert.Equal({&HAAS, &HFFS}, {Eeprom(0).data(5), Eeprom(1).data(5)})
+        End Using
+        Using New Image(":01000500AA50" & vbLf & ":01010100BB42" & vbLf & ":00000001FF" & vbLf)
+            Assert.True(Read_Resource_FPGA(UPDATE_TARGET.B01))
+            Assert.Equal({0, &H100}, FlashRom.Select(Function(page) page.PageStartAddress))
+            Assert.Equal({&HAAS, &HFFS}, {FlashRom(0).data(5), FlashRom(1).data(5)})
+        End Using
+    End Sub
+
+    <Fact>
     Sub ExtendedAddressRecordsMoveThePages()
         Using New Image(":020000021000EC" & vbLf & ":01000000AB54" & vbLf & ":00000001FF" & vbLf)
             Assert.True(Read_Resource_CPU(UPDATE_TARGET.B01, UPDATE_TYPE_DWT_B01N.B01N_CPU))
