@@ -116,7 +116,7 @@ Public Class Transmitter
     End Function
 
     ''' <summary>
-    ''' The bytes that follow group and command; count - 2 for a command this unit doesn't know.
+    ''' The bytes that follow group and command; count - 2 for a command not listed here.
     ''' </summary>
     Private Shared Function ArgLength(ByVal group As Byte, ByVal command As Byte, ByVal count As Integer) As Integer
         Select Case group * 256 + command
