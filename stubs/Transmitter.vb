@@ -100,8 +100,8 @@ Public Class Transmitter
                     port.Write(reply, 0, reply.Length)
                 End If
             Loop
-        Catch ex As OverflowException
-            ' A byte of -1 within a frame: the line ended.
+        Catch ex As Exception When TypeOf ex Is OverflowException OrElse TypeOf ex Is TimeoutException OrElse TypeOf ex Is IO.IOException
+            ' The line ended: a byte of -1 within a frame, or a hangup, which Mono's poll reports as a timeout.
         End Try
     End Sub
 
