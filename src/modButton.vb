@@ -109,7 +109,7 @@ Module modButton
         Else
             ' Code 100 means no COM port was found for the model. Code 101 means the destination
             ' check failed. Code 102 covers every read, rewrite or write step that fails.
-            iRet = 100
+            iRet = MSG_ERR_CONNECT
             GoTo JOBERR
         End If
 
@@ -125,7 +125,7 @@ Module modButton
             Else
                 ' This stores the literal text "Nothing", not an empty reference.
                 strSelectDestination = "Nothing"
-                iRet = 101
+                iRet = MSG_ERR_DESTINATION
                 GoTo JOBERR
             End If
         Else
@@ -140,15 +140,15 @@ Module modButton
                         GoTo JobJump
                     Else
                         strSelectDestination = "Nothing"
-                        iRet = 101
+                        iRet = MSG_ERR_DESTINATION
                         GoTo JOBERR
                     End If
                 Else
-                    iRet = 102
+                    iRet = MSG_ERR_UPDATE
                     GoTo JOBERR
                 End If
             Else
-                iRet = 102
+                iRet = MSG_ERR_UPDATE
                 GoTo JOBERR
             End If
         End If
@@ -162,7 +162,7 @@ JobJump:
 
         'チャンネルプラン書き込み
         If Not SubWriteChannelPlan(TargetType, iRet, strSelectDestination) Then
-            iRet = 102
+            iRet = MSG_ERR_UPDATE
             GoTo JOBERR
         End If
 
@@ -171,14 +171,14 @@ JobJump:
             ' FMJPN is not in this list, so it skips the bandcode and destination match check.
             Case eFM, eAM, eTV, eTVMono, eAMFM, eDT, eAMTV, eAMSG
                 If Not Check_BandcodeAndDestination(TargetType) Then
-                    iRet = 102
+                    iRet = MSG_ERR_UPDATE
                     GoTo JOBERR
                 End If
         End Select
 
         'オーディオタイプ書き込み
         If Not SubWriteMainCPU(TargetType, iRet) Then
-            iRet = 102
+            iRet = MSG_ERR_UPDATE
             GoTo JOBERR
         End If
 
@@ -186,20 +186,20 @@ JobJump:
             'FM,FMJPN,AM,DT,AMTV,AMSGの場合にFPGAを書込む
             Case eFM, eFMJPN, eAM, eDT, eAMTV, eAMSG
                 If Not SubWriteFPGA(TargetType, iRet) Then
-                    iRet = 102
+                    iRet = MSG_ERR_UPDATE
                     GoTo JOBERR
                 End If
         End Select
 
         'オーディオタイプ書き込み(RMCPU)
         If Not SubWriteRmCPU(TargetType, iRet) Then
-            iRet = 102
+            iRet = MSG_ERR_UPDATE
             GoTo JOBERR
         End If
 
         'リセットコマンド
         If Not SubResetMainCPU(iRet) Then
-            iRet = 102
+            iRet = MSG_ERR_UPDATE
             GoTo JOBERR
         End If
 
@@ -218,39 +218,39 @@ JobJump:
         Select Case TargetType
             Case eFM
                 'FM用書き込み完了メッセージ
-                SubMsg(110, "")
+                SubMsg(MSG_COMPLETE_DWT_B01, "")
                 Exit Sub
             Case eFMJPN
                 'FMJPN用書き込み完了メッセージ
-                SubMsg(111, "")
+                SubMsg(MSG_COMPLETE_DWR_S01D, "")
                 Exit Sub
             Case eAM
                 'AM用書き込み完了メッセージ
-                SubMsg(112, "")
+                SubMsg(MSG_COMPLETE_DWT_P01, "")
                 Exit Sub
             Case eTV
                 'TV用書き込み完了メッセージ
-                SubMsg(113, "")
+                SubMsg(MSG_COMPLETE_DWM_01, "")
                 Exit Sub
             Case eTVMono
                 'TVMono用書き込み完了メッセージ
-                SubMsg(114, "")
+                SubMsg(MSG_COMPLETE_DWT_B01_E, "")
                 Exit Sub
             Case eAMFM
                 'AMFM用書き込み完了メッセージ
-                SubMsg(115, "")
+                SubMsg(MSG_COMPLETE_DWT_P01_E, "")
                 Exit Sub
             Case eDT
                 'DT用書き込み完了メッセージ
-                SubMsg(120, "")
+                SubMsg(MSG_COMPLETE_DWT_B01N, "")
                 Exit Sub
             Case eAMSG
                 'AMSG用書き込み完了メッセージ
-                SubMsg(122, "")
+                SubMsg(MSG_COMPLETE_DWT_B01N_ISO, "")
                 Exit Sub
             Case eAMTV
                 'AMTV用書き込み完了メッセージ
-                SubMsg(121, "")
+                SubMsg(MSG_COMPLETE_DWM_02N, "")
                 Exit Sub
             ' Models without their own completion code finish without any message.
             Case Else
@@ -259,7 +259,7 @@ JobJump:
 ' Unexpected runtime errors and checked failures share this cleanup. A runtime error reports
 ' 102, as a failed step does.
 Err_:
-        iRet = 102
+        iRet = MSG_ERR_UPDATE
 JOBERR:
         PortClose()
         'ポートを閉じる

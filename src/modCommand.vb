@@ -258,7 +258,7 @@ L0:
         On Error GoTo L1
 
         ' An unknown plan name returns False with pErrCode 21 before the port is opened.
-        pErrCode = 21
+        pErrCode = MSG_ERR_CH_DEST
         Select Case strText
             Case "CE2127"
                 writeFileNum = 26
@@ -294,13 +294,13 @@ L0:
                 GoTo L1
         End Select
 
-        pErrCode = 38
+        pErrCode = MSG_ERR_RESOURCE_READ
         If Not Read_Resource_Channel_Plan(tgt, writeFileNum) Then
             GoTo L1
         End If
 
         '通信ポートオープン
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen("38400,N,8,1", 1) Then
             GoTo L1
         End If
@@ -351,20 +351,20 @@ L1:
 
         ' pErrCode is set before each step, so on False it names the step that failed: 24
         ' resource, 20 port, 27 flash check, 25 erase, 26 write.
-        pErrCode = 24
+        pErrCode = MSG_ERR_FPGA_READ
 
         If Not Read_Resource_FPGA(tgt) Then
             GoTo L1
         End If
 
         '通信ポートオープン
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen("38400,N,8,1", 1) Then
             GoTo L1
         End If
 
         'FLASHデバイス確認
-        pErrCode = 27
+        pErrCode = MSG_ERR_FPGA_READ_FLASHTYPE
         ' Only the ACK is checked; the reply payload is not inspected.
         If Not subSendReadFlashType() Then
             GoTo L1
@@ -373,7 +373,7 @@ L1:
         '書込み完了まで,Flash全体にイレースする
         SetProgressBarValue(0)
         PutProgressBarMsg("FPGA Update :" & vbCrLf & "Erasing old data ...")
-        pErrCode = 25
+        pErrCode = MSG_ERR_FPGA_ERASE
         ' Types 1 to 3 erase 16 sectors, and types 9, 10 and 14 erase 8. Every other type fails
         ' with pErrCode 25 before anything is erased.
         Select Case tgt
@@ -398,7 +398,7 @@ L1:
         '1Page(256Byte)ずつ書き込み
         SetProgressBarValue(0)
         PutProgressBarMsg("FPGA Update :" & vbCrLf & "Writing new data ...")
-        pErrCode = 26
+        pErrCode = MSG_ERR_FPGA_WRITE
         ' Pages go out from the highest index down, so index 0 is written last.
         For i = UBound(FlashRom) To 0 Step -1
             If Not subSendPageData(tgt, i) Then
@@ -421,27 +421,27 @@ L1:
 
         On Error GoTo L1
 
-        pErrCode = 28
+        pErrCode = MSG_ERR_RM_READ
 
         If Not Read_Resource_CPU(tgt, 1) Then
             GoTo L1
         End If
 
         '通信ポートオープン
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen("38400,N,8,1", 1) Then
             GoTo L1
         End If
 
         'FLASHデバイス確認
-        pErrCode = 31
+        pErrCode = MSG_ERR_RM_READ_FLASHTYPE
         If Not subSendReadFlashTypeForRM() Then
             GoTo L1
         End If
 
         '一括消去
         PutProgressBarMsg("RF REMOTE CPU Update :" & vbCrLf & "Erasing old data ...")
-        pErrCode = 29
+        pErrCode = MSG_ERR_RM_ERASE
         ' One command erases the whole remote CPU flash before any page is written.
         If Not subSendBulkEraseForRM() Then
             GoTo L1
@@ -450,7 +450,7 @@ L1:
         '1Page(256Byte)ずつ書き込み
         SetProgressBarValue(0)
         PutProgressBarMsg("RF REMOTE CPU Update :" & vbCrLf & "Writing new data ...")
-        pErrCode = 30
+        pErrCode = MSG_ERR_RM_WRITE
         For i = UBound(FlashRom) To 0 Step -1
             If Not subSendPageDataForRM(i) Then
                 GoTo L1
@@ -474,13 +474,13 @@ L1:
 
         On Error GoTo L1
 
-        pErrCode = 32
+        pErrCode = MSG_ERR_CPU_READ
         If Not Read_Resource_CPU(tgt, 0) Then
             GoTo L1
         End If
 
         '通信ポートオープン
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen("38400,N,8,1", 1) Then
             GoTo L1
         End If
@@ -488,7 +488,7 @@ L1:
         'ブートローダに入る
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Entring to boot loader mode ...")
-        pErrCode = 35
+        pErrCode = MSG_ERR_CPU_BOOT1
         ' Mode 8 sends command 0Ch. The port is then closed and reopened only after waitComPort's
         ' fixed 5 s wait.
         If Not subSendEnterBootLoaderForMainCpu(8) Then
@@ -499,7 +499,7 @@ L1:
         Call PortClose()
 
         '待機、接続待ち
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not waitComPort() Then
             GoTo L1
         End If
@@ -507,7 +507,7 @@ L1:
         'ページイレース
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Erasing old data ...")
-        pErrCode = 39
+        pErrCode = MSG_ERR_CPU_ERASE
         ' 480 pages of 256 bytes each. Page i starts at i * 100h, so page 479 starts at 1DF00h.
         For i = 0 To 479
             'イレース
@@ -537,7 +537,7 @@ L1:
         '256Byteずつ書き込み
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Writing new data ...")
-        pErrCode = 34
+        pErrCode = MSG_ERR_CPU_WRITE
         For i = UBound(FlashRom) To 0 Step -1
             If Not subSendPageDataForMainCpu(i) Then
                 GoTo L1
@@ -548,7 +548,7 @@ L1:
         '書込み確認
         SetProgressBarValue(0)
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Reading data ...")
-        pErrCode = 37
+        pErrCode = MSG_ERR_CPU_READ_FLASH
         ' Every page is read back into ReadFlashRom and compared byte by byte with FlashRom below.
         ' ReadFlashRom needs at least as many pages as FlashRom, each as long as FlashRom(0).data.
         For i = UBound(ReadFlashRom) To 0 Step -1
@@ -558,7 +558,7 @@ L1:
             SetProgressBarValue((UBound(ReadFlashRom) - i) / UBound(ReadFlashRom) * 100)
         Next
 
-        pErrCode = 33
+        pErrCode = MSG_ERR_CPU_VERIFY
         For j = 0 To UBound(FlashRom)
             For i = 0 To UBound(FlashRom(0).data)
                 If ReadFlashRom(j).data(i) <> FlashRom(j).data(i) Then
@@ -570,7 +570,7 @@ L1:
         'スタートアップへの移行(リセット)
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
-        pErrCode = 36
+        pErrCode = MSG_ERR_CPU_BOOT2
         ' Mode 9 sends 0Bh. Reopening the port afterwards is what decides success; a failed reopen
         ' returns pErrCode 20.
         If Not subSendEnterBootLoaderForMainCpu(9) Then
@@ -581,7 +581,7 @@ L1:
         Call PortClose()
 
         '待機、接続待ち
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not waitComPort() Then
             GoTo L1
         End If
@@ -605,7 +605,7 @@ L1:
         On Error GoTo L1
 
         '通信ポートオープン
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not PortOpen("38400,N,8,1", 1) Then
             GoTo L1
         End If
@@ -613,7 +613,7 @@ L1:
         'ブートローダからブートローダモードでリセット
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
-        pErrCode = 35
+        pErrCode = MSG_ERR_CPU_BOOT1
         If Not subSendEnterBootLoaderForMainCpu(8) Then
             GoTo L1
         End If
@@ -622,13 +622,13 @@ L1:
         PortClose()
 
         '待機、接続待ち
-        pErrCode = 20
+        pErrCode = MSG_ERR_COMPORT_OPEN
         If Not waitComPort() Then
             GoTo L1
         End If
 
         'スタートアップへの移行(リセット)
-        pErrCode = 36
+        pErrCode = MSG_ERR_CPU_BOOT2
         If Not subSendEnterBootLoaderForMainCpu(9) Then
             GoTo L1
         End If
@@ -1020,7 +1020,7 @@ L0:
                 ' set before each call. Target 4 writes with command 0Ah.
                 Target = 4
                 For i = UBound(Eeprom) To 0 Step -1
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(i) = False Then
                         GoTo L1
                     End If
@@ -1031,12 +1031,12 @@ L0:
             Case 2
                 For i = UBound(Eeprom) To 0 Step -1
                     Target = 5
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(i) = False Then
                         GoTo L1
                     End If
                     Target = 6
-                    pErrCode = 23
+                    pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(i) = False Then
                         GoTo L1
                     End If
@@ -1106,7 +1106,7 @@ L1:
                 Target = 4
                 For idx = 0 To UBound(Eeprom)
                     '現在のEEPROMデータを取得
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(idx, pReadEep1) = False Then
                         GoTo L1
                     End If
@@ -1117,12 +1117,12 @@ L1:
                 For idx = 0 To UBound(Eeprom)
                     '現在のEEPROMデータを取得
                     Target = 5
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(idx, pReadEep1) = False Then
                         GoTo L1
                     End If
                     Target = 6
-                    pErrCode = 22
+                    pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(idx, pReadEep2) = False Then
                         GoTo L1
                     End If

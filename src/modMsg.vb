@@ -18,43 +18,43 @@ Module modMsg
         ' Codes 110 to 122 report a finished update with its target version, 11 and 103 are
         ' information boxes, and 100 to 105 are critical errors.
         Select Case intMsg
-            Case 110
+            Case MSG_COMPLETE_DWT_B01
                 strDisp = "Firmware of DWT-B01 was updated to 1.31." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWT-B01."
                 intStyle = MsgBoxStyle.Information
-            Case 111
+            Case MSG_COMPLETE_DWR_S01D
                 strDisp = "Firmware of DWR-S01D was updated to 1.10." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWR-S01D."
                 intStyle = MsgBoxStyle.Information
-            Case 112
+            Case MSG_COMPLETE_DWT_P01
                 strDisp = "Firmware of DWT-P01 was updated to 1.21." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWT-P01."
                 intStyle = MsgBoxStyle.Information
-            Case 113
+            Case MSG_COMPLETE_DWM_01
                 strDisp = "Firmware of DWM-01 was updated to 1.11." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWM-01."
                 intStyle = MsgBoxStyle.Information
-            Case 114
+            Case MSG_COMPLETE_DWT_B01_E
                 strDisp = "Firmware of DWT-B01 was updated to 2.22." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWT-B01."
                 intStyle = MsgBoxStyle.Information
-            Case 115
+            Case MSG_COMPLETE_DWT_P01_E
                 strDisp = "Firmware of DWT-P01 was updated to 2.11." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWT-P01."
                 intStyle = MsgBoxStyle.Information
-            Case 120
+            Case MSG_COMPLETE_DWT_B01N
                 strDisp = "Firmware of DWT-B01N was updated to 1.14." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWT-B01N."
                 intStyle = MsgBoxStyle.Information
-            Case 121
+            Case MSG_COMPLETE_DWM_02N
                 strDisp = "Firmware of DWM-02N was updated to 1.02." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWM-02N."
                 intStyle = MsgBoxStyle.Information
-            Case 122
+            Case MSG_COMPLETE_DWT_B01N_ISO
                 strDisp = "Firmware of DWT-B01N was updated to 2.04." + vbCrLf
                 strDisp += "Please confirm a version from a VERSION menu of DWT-B01N."
                 intStyle = MsgBoxStyle.Information
-            Case 11
+            Case MSG_VERSION
                 ' The selector is the constant 9, so only the Case 9 text is ever built. The same
                 ' holds for the inner selects in codes 100, 102 and 103, and all of them name
                 ' DWT-B01N.
@@ -84,7 +84,7 @@ Module modMsg
                 End Select
                 ' Unlike the update results, this box has no icon.
                 intStyle = MsgBoxStyle.OkOnly
-            Case 100
+            Case MSG_ERR_CONNECT
                 strDisp = "Please identify connection between "
                 Select Case 9
                     Case 1
@@ -105,10 +105,10 @@ Module modMsg
                 ' message covers both.
                 strDisp += "Or please install USB driver."
                 intStyle = MsgBoxStyle.Critical
-            Case 101
+            Case MSG_ERR_DESTINATION
                 strDisp = "Unknown destination was detected."
                 intStyle = MsgBoxStyle.Critical
-            Case 102
+            Case MSG_ERR_UPDATE
                 strDisp = "An error occurred during update. After rebooting "
                 Select Case 9
                     Case 1
@@ -126,7 +126,7 @@ Module modMsg
                 End Select
                 strDisp += ", please update it again."
                 intStyle = MsgBoxStyle.Critical
-            Case 103
+            Case MSG_VERSION_DETAIL
                 Select Case 9
                     Case 1
                         strDisp = "DWT-B01 Version 1.31/2.22 Updater"
@@ -156,10 +156,10 @@ Module modMsg
                     strDisp += "Nothing"
                 End If
                 intStyle = MsgBoxStyle.OkOnly
-            Case 104
+            Case MSG_ERR_OLD_DWT_B01
                 strDisp = "Connected DWT-B01 does not support this software."
                 intStyle = MsgBoxStyle.Critical
-            Case 105
+            Case MSG_ERR_OLD_DWT_P01
                 strDisp = "Connected DWT-P01 does not support this software."
                 intStyle = MsgBoxStyle.Critical
         End Select
