@@ -84,7 +84,7 @@ Module modButton
         '----------------------------------------------
         '   プログレスバースタイル切り替え(Mystyle:マーキー) [Mysutule:ブロック]
         '----------------------------------------------
-        ControlBarStyleProgressBar(3)
+        ControlBarStyleProgressBar(STYLE_MARQUEE)
 
         '----------------------------------------------
         '   プログレスバー表示値セット
@@ -114,7 +114,7 @@ Module modButton
         End If
 
         ' Style 1 switches the bar from marquee to block once the port is known.
-        ControlBarStyleProgressBar(1)
+        ControlBarStyleProgressBar(STYLE_BLOCKS)
         '----------------------------------------------
         '   宛先情報
         '----------------------------------------------

@@ -301,7 +301,7 @@ L0:
 
         '通信ポートオープン
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If Not PortOpen("38400,N,8,1", 1) Then
+        If Not PortOpen(ParityNONE, 1) Then
             GoTo L1
         End If
 
@@ -359,7 +359,7 @@ L1:
 
         '通信ポートオープン
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If Not PortOpen("38400,N,8,1", 1) Then
+        If Not PortOpen(ParityNONE, 1) Then
             GoTo L1
         End If
 
@@ -423,13 +423,13 @@ L1:
 
         pErrCode = MSG_ERR_RM_READ
 
-        If Not Read_Resource_CPU(tgt, 1) Then
+        If Not Read_Resource_CPU(tgt, UPDATE_TYPE_DWT_B01N.B01_RM) Then
             GoTo L1
         End If
 
         '通信ポートオープン
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If Not PortOpen("38400,N,8,1", 1) Then
+        If Not PortOpen(ParityNONE, 1) Then
             GoTo L1
         End If
 
@@ -475,13 +475,13 @@ L1:
         On Error GoTo L1
 
         pErrCode = MSG_ERR_CPU_READ
-        If Not Read_Resource_CPU(tgt, 0) Then
+        If Not Read_Resource_CPU(tgt, UPDATE_TYPE_DWT_B01N.B01N_CPU) Then
             GoTo L1
         End If
 
         '通信ポートオープン
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If Not PortOpen("38400,N,8,1", 1) Then
+        If Not PortOpen(ParityNONE, 1) Then
             GoTo L1
         End If
 
@@ -491,7 +491,7 @@ L1:
         pErrCode = MSG_ERR_CPU_BOOT1
         ' Mode 8 sends command 0Ch. The port is then closed and reopened only after waitComPort's
         ' fixed 5 s wait.
-        If Not subSendEnterBootLoaderForMainCpu(8) Then
+        If Not subSendEnterBootLoaderForMainCpu(ENTER_BOOT_LOADER) Then
             GoTo L1
         End If
 
@@ -573,7 +573,7 @@ L1:
         pErrCode = MSG_ERR_CPU_BOOT2
         ' Mode 9 sends 0Bh. Reopening the port afterwards is what decides success; a failed reopen
         ' returns pErrCode 20.
-        If Not subSendEnterBootLoaderForMainCpu(9) Then
+        If Not subSendEnterBootLoaderForMainCpu(ENTER_APPLY) Then
             GoTo L1
         End If
 
@@ -606,7 +606,7 @@ L1:
 
         '通信ポートオープン
         pErrCode = MSG_ERR_COMPORT_OPEN
-        If Not PortOpen("38400,N,8,1", 1) Then
+        If Not PortOpen(ParityNONE, 1) Then
             GoTo L1
         End If
 
@@ -614,7 +614,7 @@ L1:
         SetProgressBarValue(0)
         PutProgressBarMsg("Now starting  ...")
         pErrCode = MSG_ERR_CPU_BOOT1
-        If Not subSendEnterBootLoaderForMainCpu(8) Then
+        If Not subSendEnterBootLoaderForMainCpu(ENTER_BOOT_LOADER) Then
             GoTo L1
         End If
 
@@ -629,7 +629,7 @@ L1:
 
         'スタートアップへの移行(リセット)
         pErrCode = MSG_ERR_CPU_BOOT2
-        If Not subSendEnterBootLoaderForMainCpu(9) Then
+        If Not subSendEnterBootLoaderForMainCpu(ENTER_APPLY) Then
             GoTo L1
         End If
 
@@ -664,7 +664,7 @@ L1:
             ' 1000 holds until the three-byte header arrives, then is replaced by the count in
             ' bytes 1-2.
             ReadRequestByteCount = 1000
-            ComStatus = 1
+            ComStatus = Sts_Wait
             FrmMain.TimTimeout.Start()
             Do
                 Application.DoEvents()
@@ -680,19 +680,19 @@ L1:
                         ' ComStatus is changed elsewhere.
                         Select Case RxBuffer(3)
                             Case &H41
-                                ComStatus = 3
+                                ComStatus = Sts_ACK
                                 RxReceivedIndex = 0
                             Case &H4E
-                                ComStatus = 4
+                                ComStatus = Sts_NAK
                                 RxReceivedIndex = 0
                         End Select
                     End If
                 End If
 
-            Loop While (ComStatus = 1)
+            Loop While (ComStatus = Sts_Wait)
 
             Select Case ComStatus
-                Case 3
+                Case Sts_ACK
                     ret = 0
                     FrmMain.TimTimeout.Stop()
                     ' Only the index is reset; RxBuffer keeps the reply, which callers copy from
@@ -701,14 +701,14 @@ L1:
                     ReadRequestByteCount = -1
                     Exit While
 
-                Case 4
+                Case Sts_NAK
                     tryCount = tryCount + 1
 
                     FrmMain.TimTimeout.Stop()
                     RxReceivedIndex = 0
                     ReadRequestByteCount = -1
 
-                Case 5
+                Case Sts_TimeOut
                     tryCount = tryCount + 1
                     RxReceivedIndex = 0
 
@@ -735,7 +735,7 @@ L1:
         FrmMain.SerialPort1.DiscardInBuffer()
         FrmMain.SerialPort1.Write(bin, 0, UBound(bin) + 1)
         ReadRequestByteCount = 1000
-        ComStatus = 1
+        ComStatus = Sts_Wait
         FrmMain.TimTimeout.Start()
         Do
             Application.DoEvents()
@@ -745,31 +745,31 @@ L1:
                 If RxReceivedIndex >= (ReadRequestByteCount + 3) Then
                     Select Case RxBuffer(3)
                         Case &H41
-                            ComStatus = 3
+                            ComStatus = Sts_ACK
                             RxReceivedIndex = 0
                         Case &H4E
-                            ComStatus = 4
+                            ComStatus = Sts_NAK
                             RxReceivedIndex = 0
                     End Select
                 End If
             End If
 
-        Loop While (ComStatus = 1)
+        Loop While (ComStatus = Sts_Wait)
 
         Select Case ComStatus
-            Case 3
+            Case Sts_ACK
                 iRBuf = E_RCV.ACK
                 FrmMain.TimTimeout.Stop()
                 RxReceivedIndex = 0
                 ReadRequestByteCount = -1
 
-            Case 4
+            Case Sts_NAK
                 iRBuf = E_RCV.NAK
                 FrmMain.TimTimeout.Stop()
                 RxReceivedIndex = 0
                 ReadRequestByteCount = -1
 
-            Case 5
+            Case Sts_TimeOut
                 iRBuf = E_RCV.TIMEOUT
                 RxReceivedIndex = 0
 
@@ -1018,7 +1018,7 @@ L0:
             Case 1, 3, 4, 5, 6, 9, 10, 14
                 ' Target is module state read by subSendWritePageDataForChannelPlan, so it must be
                 ' set before each call. Target 4 writes with command 0Ah.
-                Target = 4
+                Target = CHANNEL_PLAN
                 For i = UBound(Eeprom) To 0 Step -1
                     pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(i) = False Then
@@ -1030,12 +1030,12 @@ L0:
             ' Type 2 writes every page twice, to target 5 (1Eh) and then target 6 (20h).
             Case 2
                 For i = UBound(Eeprom) To 0 Step -1
-                    Target = 5
+                    Target = CHANNEL_PLAN_RX1
                     pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(i) = False Then
                         GoTo L1
                     End If
-                    Target = 6
+                    Target = CHANNEL_PLAN_RX2
                     pErrCode = MSG_ERR_CH_WRITE
                     If subSendWritePageDataForChannelPlan(i) = False Then
                         GoTo L1
@@ -1063,11 +1063,11 @@ L1:
         ' Bytes 7 to 38 carry the 32 data bytes; byte 39 stays 00h.
         bin(0) = &H2 : bin(1) = &H0 : bin(2) = &H22 : bin(3) = &H3
         Select Case Target
-            Case 4
+            Case CHANNEL_PLAN
                 bin(4) = &HA
-            Case 5
+            Case CHANNEL_PLAN_RX1
                 bin(4) = &H1E
-            Case 6
+            Case CHANNEL_PLAN_RX2
                 bin(4) = &H20
         End Select
 
@@ -1103,7 +1103,7 @@ L1:
 
         Select Case tgt
             Case 1, 3, 4, 5, 6, 9, 10, 14
-                Target = 4
+                Target = CHANNEL_PLAN
                 For idx = 0 To UBound(Eeprom)
                     '現在のEEPROMデータを取得
                     pErrCode = MSG_ERR_CH_READ
@@ -1116,12 +1116,12 @@ L1:
             Case 2
                 For idx = 0 To UBound(Eeprom)
                     '現在のEEPROMデータを取得
-                    Target = 5
+                    Target = CHANNEL_PLAN_RX1
                     pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(idx, pReadEep1) = False Then
                         GoTo L1
                     End If
-                    Target = 6
+                    Target = CHANNEL_PLAN_RX2
                     pErrCode = MSG_ERR_CH_READ
                     If subSendReadPageDataForChannelPlan(idx, pReadEep2) = False Then
                         GoTo L1
@@ -1154,11 +1154,11 @@ L1:
         ' Targets 4, 5 and 6 select commands 09h, 1Dh and 1Fh. Any other value leaves byte 4 at
         ' 00h.
         Select Case Target
-            Case 4
+            Case CHANNEL_PLAN
                 bin(4) = &H9
-            Case 5
+            Case CHANNEL_PLAN_RX1
                 bin(4) = &H1D
-            Case 6
+            Case CHANNEL_PLAN_RX2
                 bin(4) = &H1F
         End Select
 
@@ -1425,9 +1425,9 @@ L0:
 
         ' Any other Mode leaves byte 4 at 00h.
         Select Case Mode
-            Case 8
+            Case ENTER_BOOT_LOADER
                 bin(4) = &HC
-            Case 9
+            Case ENTER_APPLY
                 bin(4) = &HB
         End Select
 
@@ -1493,7 +1493,7 @@ L0:
             While FrmMain.TimComportWait.Enabled
                 Application.DoEvents()
             End While
-            If PortOpen("38400,N,8,1", 1) Then
+            If PortOpen(ParityNONE, 1) Then
                 Exit For
             Else
                 If j = 9 Then

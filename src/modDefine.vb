@@ -296,7 +296,7 @@ Module modDefine
     Public Const CH_PLAN_J1_2G As Short = 114
 
     Public Const STYLE_BLOCKS As Integer = 1
-    Public Const STYLE_CONTINUOUTS As Integer = 2
+    Public Const STYLE_CONTINUOUS As Integer = 2
     Public Const STYLE_MARQUEE As Integer = 3
 
     ''' <summary>

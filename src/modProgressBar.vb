@@ -11,13 +11,13 @@ Module modProgressBar
     End Sub
 
     Public Sub ControlBarStyleProgressBar(ByVal style As Integer)
-        ' 1 is Blocks, 2 Continuous and 3 Marquee; any other value leaves the style unchanged.
+        ' Any other value leaves the style unchanged.
         Select Case style
-            Case 1
+            Case STYLE_BLOCKS
                 FrmMain.PrgBarUpdate.Style = ProgressBarStyle.Blocks
-            Case 2
+            Case STYLE_CONTINUOUS
                 FrmMain.PrgBarUpdate.Style = ProgressBarStyle.Continuous
-            Case 3
+            Case STYLE_MARQUEE
                 FrmMain.PrgBarUpdate.Style = ProgressBarStyle.Marquee
         End Select
     End Sub
