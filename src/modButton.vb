@@ -53,7 +53,7 @@ Module modButton
         Dim strMsg As String = ""
         'Warningメッセージ
 
-        Dim Array1(0) As Integer
+        Dim destinationAdr(0) As Integer
         'ダウンロード機種の判定に使用
 
         Dim strBandcode As String = ""
@@ -118,8 +118,8 @@ Module modButton
         '----------------------------------------------
         '   宛先情報
         '----------------------------------------------
-        If GetDestination(sComNo, Array1) Then
-            If CheckDestination(sComNo, Array1, strBandcode) Then
+        If GetDestination(sComNo, destinationAdr) Then
+            If CheckDestination(sComNo, destinationAdr, strBandcode) Then
                 strSelectDestination = strBandcode
                 GoTo JobJump
             Else
@@ -134,8 +134,8 @@ Module modButton
             ' reports 102 instead of 101.
             PortClose()
             If ReWrite_MainCPU(TargetType) Then
-                If GetDestination(sComNo, Array1) Then
-                    If CheckDestination(sComNo, Array1, strBandcode) Then
+                If GetDestination(sComNo, destinationAdr) Then
+                    If CheckDestination(sComNo, destinationAdr, strBandcode) Then
                         strSelectDestination = strBandcode
                         GoTo JobJump
                     Else

@@ -883,15 +883,15 @@ L0:
     ''' </summary>
     Private Function fncChangeMsbLsb(ByVal in_data As Byte) As Byte
 
-        Dim tmbl() As Byte = {1, 2, 4, 8, 16, 32, 64, 128}
+        Dim bitTable() As Byte = {1, 2, 4, 8, 16, 32, 64, 128}
         Dim i As Integer
 
         Dim tmp As Byte
 
         tmp = 0
-        For i = 0 To UBound(tmbl)
-            If tmbl(i) And in_data Then
-                tmp = tmp Or tmbl(UBound(tmbl) - i)
+        For i = 0 To UBound(bitTable)
+            If bitTable(i) And in_data Then
+                tmp = tmp Or bitTable(UBound(bitTable) - i)
             End If
         Next
         fncChangeMsbLsb = tmp
@@ -1192,7 +1192,7 @@ L1:
     Private Function compareBuffer(ByVal targetType As Short, ByVal readResource() As stEepromData, ByVal readEep1() As stEepromData, ByVal readEep2() As stEepromData) As Boolean
         Dim pageIdx As Integer
         Dim i As Integer
-        Dim num As Boolean = True
+        Dim ret As Boolean = True
 
         On Error GoTo L1
 
@@ -1221,10 +1221,10 @@ L1:
                 Next
 
             Case Else
-                num = False
+                ret = False
         End Select
 
-        Return num
+        Return ret
 
 L1:
         Return False

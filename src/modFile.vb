@@ -25,10 +25,10 @@ Module modFile
     Public Function Read_Resource_Channel_Plan(ByVal tgt As Short, ByVal type As Integer) As Boolean
         Dim src As String = ""
         Dim tmp As String
-        Dim i As Object
-        Dim a As Short
+        Dim i As Integer
+        Dim RecordLength As Short
         Dim b As Short
-        Dim ByteData As Short
+        Dim RecordType As Short
         Dim StartIndex As Long
         Dim BackGetSize As Long
 
@@ -126,9 +126,9 @@ Module modFile
         Do While IsReadComplete(src, tmp, StartIndex, BackGetSize) = False
             ' Intel HEX line ":LLAAAATT...": the record type is characters 8-9. The trailing "&"
             ' makes Val return a Long, so &HFFFF reads as 65535 rather than -1.
-            ByteData = Val("&H" & Mid(tmp, 8, 2) & "&")
+            RecordType = Val("&H" & Mid(tmp, 8, 2) & "&")
 
-            Select Case ByteData
+            Select Case RecordType
                 ' Type 4 (extended linear address) supplies the upper 16 bits, and the page
                 ' position restarts with it.
                 Case 4
@@ -136,9 +136,9 @@ Module modFile
                     PageDataIndex = 0
                     CurrentAddress = 0
                 Case 0
-                    ' a is the byte count. CurrentAddress is the record's 16-bit address, and it
-                    ' is range-checked before any byte is stored.
-                    a = Val("&H" & Mid(tmp, 2, 2) & "&")
+                    ' CurrentAddress is the record's 16-bit address, and it is range-checked before
+                    ' any byte is stored.
+                    RecordLength = Val("&H" & Mid(tmp, 2, 2) & "&")
                     ' A record that starts in another page first commits the partial page, which
                     ' starts PageDataIndex bytes before CurrentAddress.
                     If PageDataIndex <> 0 And (Val("&H" & Mid(tmp, 4, 4) & "&") And Not &H1F) <> CurrentAddress - PageDataIndex Then
@@ -165,7 +165,7 @@ Module modFile
                     ' The low five bits pick the slot in the 32-byte page, so a record may start
                     ' mid-page.
                     PageDataIndex = Val("&H" & Mid(tmp, 4, 4) & "&") And &H1F
-                    For i = 0 To a - 1
+                    For i = 0 To RecordLength - 1
                         PageDataEeprom(PageDataIndex) = Val("&H" & Mid(tmp, 10 + i * 2, 2) & "&")
                         PageDataIndex = PageDataIndex + 1
                         ' The page is full, so it is committed. CurrentAddress is still the last
@@ -234,10 +234,10 @@ HError:
         Dim src As String
         Dim tmp As String
         Dim BitData As Short
-        Dim ByteData As Short
+        Dim RecordType As Short
         Dim StartIndex As Long
         Dim BackGetSize As Long
-        Dim i As Object
+        Dim i As Integer
         Dim j As Short
 
         ' *****************************************
@@ -299,9 +299,9 @@ HError:
         src = src.Replace(vbCrLf, vbLf)
 
         Do While IsReadComplete(src, tmp, StartIndex, BackGetSize) = False
-            ByteData = Val("&H" & Mid(tmp, 8, 2) & "&")
+            RecordType = Val("&H" & Mid(tmp, 8, 2) & "&")
 
-            Select Case ByteData
+            Select Case RecordType
                 Case 2
                     ' Type 2 (extended segment address) is shifted left four bits: segment &H1000
                     ' gives base &H10000.
@@ -350,10 +350,10 @@ HError:
         Dim src As String = ""
         Dim tmp As String
         Dim BitData As Short
-        Dim ByteData As Short
+        Dim RecordType As Short
         Dim StartIndex As Long
         Dim BackGetSize As Long
-        Dim i As Object
+        Dim i As Integer
         Dim j As Short
 
         ' *****************************************
@@ -393,8 +393,8 @@ HError:
         src = src.Replace(vbCrLf, vbLf)
 
         Do While IsReadComplete(src, tmp, StartIndex, BackGetSize) = False
-            ByteData = Val("&H" & Mid(tmp, 8, 2) & "&")
-            Select Case ByteData
+            RecordType = Val("&H" & Mid(tmp, 8, 2) & "&")
+            Select Case RecordType
                 Case 4
                     OffsetAddress = Val("&H" & Mid(tmp, 10, 4) & "&")
                     PageDataIndex = 0

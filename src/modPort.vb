@@ -75,29 +75,29 @@ Module modPort
     End Sub
 
     ''' <summary>
-    ''' Opens the port and reads the destination table at EEP_CH_PLAN_ADR into Array1. The port
-    ''' stays open for CheckDestination; a failed read has closed it.
+    ''' Opens the port and reads the destination table at EEP_CH_PLAN_ADR into destinationAdr. The
+    ''' port stays open for CheckDestination; a failed read has closed it.
     ''' </summary>
-    Public Function GetDestination(ByVal sComNo As String, ByRef Array1() As Integer) As Boolean
+    Public Function GetDestination(ByVal sComNo As String, ByRef destinationAdr() As Integer) As Boolean
         If Not PortOpen(ParityNONE, 1) Then
             Return False
         End If
 
-        Return SubSendReadEepromPage_Address(TargetType, EEP_CH_PLAN_ADR, Array1)
+        Return SubSendReadEepromPage_Address(TargetType, EEP_CH_PLAN_ADR, destinationAdr)
     End Function
 
     ''' <summary>
-    ''' Reads the destination code at each address of Array1 and gives the bandcode of their group.
-    ''' False when a code belongs to no group or the codes name more than one.
+    ''' Reads the destination code at each address of destinationAdr and gives the bandcode of their
+    ''' group. False when a code belongs to no group or the codes name more than one.
     ''' </summary>
-    Public Function CheckDestination(ByVal sComNo As String, ByVal Array1() As Integer, ByRef strBandcode As String) As Boolean
+    Public Function CheckDestination(ByVal sComNo As String, ByVal destinationAdr() As Integer, ByRef strBandcode As String) As Boolean
         Dim code As Byte
         Dim band As String = ""
         Dim found As String
         Dim i As Integer
 
-        For i = 0 To UBound(Array1)
-            If Not SubSendReadEepromPage_Destination(TargetType, Array1(i), code) Then
+        For i = 0 To UBound(destinationAdr)
+            If Not SubSendReadEepromPage_Destination(TargetType, destinationAdr(i), code) Then
                 Return False
             End If
             found = GetBandcode(code)
@@ -162,11 +162,11 @@ Module modPort
     ''' that its bandcode is strSelectDestination.
     ''' </summary>
     Public Function Check_BandcodeAndDestination(ByVal tgt As Short) As Boolean
-        Dim Array1(0) As Integer
+        Dim destinationAdr(0) As Integer
         Dim strBandcode As String = ""
         Dim ret As Boolean
 
-        ret = GetDestination(strSelectComPort, Array1) AndAlso CheckDestination(strSelectComPort, Array1, strBandcode) AndAlso strBandcode = strSelectDestination
+        ret = GetDestination(strSelectComPort, destinationAdr) AndAlso CheckDestination(strSelectComPort, destinationAdr, strBandcode) AndAlso strBandcode = strSelectDestination
         PortClose()
 
         Return ret
