@@ -30,9 +30,9 @@ Module modCommand
         bin(3) = &H3
         Select Case type
             Case 1, 3, 4, 5, 6, 9, 10, 14
-                bin(4) = &H9
+                bin(4) = CMD_TX_READ_EEPROM_PAGE
             Case 2
-                bin(4) = &H1D
+                bin(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 send = False
                 GoTo L1
@@ -82,7 +82,7 @@ L1:
         bin(1) = &H0
         bin(2) = &H4
         bin(3) = &H3
-        bin(4) = &H7
+        bin(4) = CMD_READ_MAIN_EEPROM_PAGE
         byteData(0) = readAdr \ 256
         byteData(1) = readAdr Mod 256
         ' The main EEPROM address goes low byte first: readAdr 0123h is sent as 23h 01h.
@@ -125,7 +125,7 @@ L0:
         bin(1) = &H0
         bin(2) = &HC
         bin(3) = &H3
-        bin(4) = &H8
+        bin(4) = CMD_WRITE_MAIN_EEPROM_PAGE
         byteData(0) = writeAdr \ 256
         byteData(1) = writeAdr Mod 256
         bin(5) = byteData(1)
@@ -168,9 +168,9 @@ L0:
         bin(3) = &H3
         Select Case type
             Case 1, 3, 4, 5, 6, 9, 10, 14
-                bin(4) = &H9
+                bin(4) = CMD_TX_READ_EEPROM_PAGE
             Case 2
-                bin(4) = &H1D
+                bin(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 send = False
                 GoTo L0
@@ -217,9 +217,9 @@ L0:
         bin(3) = &H3
         Select Case type
             Case 1, 3, 4, 5, 6, 9, 10, 14
-                bin(4) = &H9
+                bin(4) = CMD_TX_READ_EEPROM_PAGE
             Case 2
-                bin(4) = &H1D
+                bin(4) = CMD_RX1_READ_EEPROM_PAGE
             Case Else
                 send = False
                 GoTo L0
@@ -261,35 +261,35 @@ L0:
         pErrCode = MSG_ERR_CH_DEST
         Select Case strText
             Case "CE2127"
-                writeFileNum = 26
+                writeFileNum = TYPE_CH_PLAN_CE2127
             Case "CE3338"
-                writeFileNum = 10
+                writeFileNum = TYPE_CH_PLAN_CE3338
             Case "CE4248"
-                writeFileNum = 11
+                writeFileNum = TYPE_CH_PLAN_CE4248
             Case "CE5157"
-                writeFileNum = 12
+                writeFileNum = TYPE_CH_PLAN_CE5157
             Case "CE6267"
-                writeFileNum = 13
+                writeFileNum = TYPE_CH_PLAN_CE6267
             Case "U1424"
-                writeFileNum = 14
+                writeFileNum = TYPE_CH_PLAN_U1424
             Case "U3040"
-                writeFileNum = 15
+                writeFileNum = TYPE_CH_PLAN_U3040
             Case "U4250"
-                writeFileNum = 16
+                writeFileNum = TYPE_CH_PLAN_U4250
             Case "JB"
-                writeFileNum = 17
+                writeFileNum = TYPE_CH_PLAN_JB
             Case "J1234B"
-                writeFileNum = 18
+                writeFileNum = TYPE_CH_PLAN_J1234B
             Case "CN2935"
-                writeFileNum = 19
+                writeFileNum = TYPE_CH_PLAN_CN2935
             Case "WL(TV13-24)"
-                writeFileNum = 22
+                writeFileNum = TYPE_CH_PLAN_J_WL
             Case "WM(TV29-40)"
-                writeFileNum = 23
+                writeFileNum = TYPE_CH_PLAN_J_WM
             Case "WH(TV41-53)"
-                writeFileNum = 24
+                writeFileNum = TYPE_CH_PLAN_J_WH
             Case "1.2G"
-                writeFileNum = 25
+                writeFileNum = TYPE_CH_PLAN_J_1_2G
             Case Else
                 GoTo L1
         End Select
@@ -509,7 +509,7 @@ L1:
         PutProgressBarMsg("MAIN CPU Update :" & vbCrLf & "Erasing old data ...")
         pErrCode = MSG_ERR_CPU_ERASE
         ' 480 pages of 256 bytes each. Page i starts at i * 100h, so page 479 starts at 1DF00h.
-        For i = 0 To 479
+        For i = 0 To MAIN_CPU_APL_SIZE_MAX - 1
             'イレース
             iRBuf = subErasePageDataForMainCpu(i)
 
@@ -531,7 +531,7 @@ L1:
                 GoTo L1
             End If
 
-            SetProgressBarValue(i / 479 * 100)
+            SetProgressBarValue(i / (MAIN_CPU_APL_SIZE_MAX - 1) * 100)
         Next
 
         '256Byteずつ書き込み
@@ -653,7 +653,7 @@ L1:
         ' There are up to 10 attempts. A NAK (status 4) or status 5 each costs one attempt. Only
         ' an ACK (status 3) returns 0; running out of attempts or any exception returns 1, which
         ' every caller treats as failure.
-        While tryCount < 10
+        While tryCount < MAX_SEND_RETRY
             Application.DoEvents()
 
             ' Stale bytes in either direction are dropped so the reply parsed below belongs to
@@ -1148,16 +1148,16 @@ L1:
 
         ' The read address depends only on index: index 3 gives 200h + 60h = 260h, sent as 02h
         ' 60h.
-        page = &H200 + index * 32
+        page = EEP_CH_PLAN_ADR + index * MAX_TX_EEPROM_PAGE
 
         bin(0) = &H2 : bin(1) = &H0 : bin(2) = &H4 : bin(3) = &H3
         ' Targets 4, 5 and 6 select commands 09h, 1Dh and 1Fh. Any other value leaves byte 4 at
         ' 00h.
         Select Case Target
             Case CHANNEL_PLAN
-                bin(4) = &H9
+                bin(4) = CMD_TX_READ_EEPROM_PAGE
             Case CHANNEL_PLAN_RX1
-                bin(4) = &H1D
+                bin(4) = CMD_RX1_READ_EEPROM_PAGE
             Case CHANNEL_PLAN_RX2
                 bin(4) = &H1F
         End Select
@@ -1360,7 +1360,7 @@ L0:
                     errCnt = errCnt + 1
 
             End Select
-            If errCnt = 10 Then Exit While
+            If errCnt = MAX_SEND_RETRY Then Exit While
         End While
 
         '通信ポートクローズ
@@ -1487,7 +1487,7 @@ L0:
             SetProgressBarValue(j / 10 * 100)
         End While
 
-        For j = 0 To 9
+        For j = 0 To MAX_PORT_OPEN - 1
             FrmMain.TimComportWait.Interval = 500
             FrmMain.TimComportWait.Start()
             While FrmMain.TimComportWait.Enabled
@@ -1496,7 +1496,7 @@ L0:
             If PortOpen(ParityNONE, 1) Then
                 Exit For
             Else
-                If j = 9 Then
+                If j = MAX_PORT_OPEN - 1 Then
                     GoTo L1
                 End If
             End If
