@@ -55,10 +55,10 @@ Module modMsg
                 strDisp += "Please confirm a version from a VERSION menu of DWT-B01N."
                 intStyle = MsgBoxStyle.Information
             Case MSG_VERSION
-                ' The selector is the constant 9, so only the Case 9 text is ever built. The same
+                ' The selector is DEF_TARGET (9), so only the Case 9 text is ever built. The same
                 ' holds for the inner selects in codes 100, 102 and 103, and all of them name
                 ' DWT-B01N.
-                Select Case 9
+                Select Case DEF_TARGET
                     Case 1
                         strDisp = "Version 1.31 Updater"
                         strDisp += " for DWT-B01 Version 1.XX unit." + vbCrLf + vbCrLf
@@ -86,7 +86,7 @@ Module modMsg
                 intStyle = MsgBoxStyle.OkOnly
             Case MSG_ERR_CONNECT
                 strDisp = "Please identify connection between "
-                Select Case 9
+                Select Case DEF_TARGET
                     Case 1
                         strDisp += "DWT-B01"
                     Case 2
@@ -110,7 +110,7 @@ Module modMsg
                 intStyle = MsgBoxStyle.Critical
             Case MSG_ERR_UPDATE
                 strDisp = "An error occurred during update. After rebooting "
-                Select Case 9
+                Select Case DEF_TARGET
                     Case 1
                         strDisp += "DWT-B01"
                     Case 2
@@ -127,7 +127,7 @@ Module modMsg
                 strDisp += ", please update it again."
                 intStyle = MsgBoxStyle.Critical
             Case MSG_VERSION_DETAIL
-                Select Case 9
+                Select Case DEF_TARGET
                     Case 1
                         strDisp = "DWT-B01 Version 1.31/2.22 Updater"
                         strDisp += vbCrLf + vbCrLf
