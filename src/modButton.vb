@@ -50,8 +50,6 @@ Module modButton
 
         Dim iRet As Short
         'パラメータ書き込みチェックの戻り値
-        Dim strMsg As String = ""
-        'Warningメッセージ
 
         Dim destinationAdr(0) As Integer
         'ダウンロード機種の判定に使用

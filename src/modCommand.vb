@@ -689,7 +689,7 @@ L1:
                     End If
                 End If
 
-            Loop While (ComStatus = Sts_Wait)
+            Loop While ComStatus = Sts_Wait
 
             Select Case ComStatus
                 Case Sts_ACK
@@ -754,7 +754,7 @@ L1:
                 End If
             End If
 
-        Loop While (ComStatus = Sts_Wait)
+        Loop While ComStatus = Sts_Wait
 
         Select Case ComStatus
             Case Sts_ACK
@@ -1347,16 +1347,16 @@ L0:
         While True
             iRBuf = fncSendBinary_erasePage(bin)
             Select Case iRBuf
-                Case (E_RCV.ACK)
+                Case E_RCV.ACK
 
                     Exit While
-                Case (E_RCV.NAK)
+                Case E_RCV.NAK
 
                     Exit While
-                Case (E_RCV.NG)
+                Case E_RCV.NG
                     errCnt = errCnt + 1
 
-                Case (E_RCV.TIMEOUT)
+                Case E_RCV.TIMEOUT
                     errCnt = errCnt + 1
 
             End Select

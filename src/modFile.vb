@@ -322,12 +322,12 @@ HError:
                                 FlashRom(UBound(FlashRom)).data(j) = &HFF
                                 ReadFlashRom(UBound(ReadFlashRom)).data(j) = &HFF
                             Next
-                            FlashRom(UBound(FlashRom)).PageStartAddress = (UBound(FlashRom)) * &H100
-                            ReadFlashRom(UBound(ReadFlashRom)).PageStartAddress = (UBound(ReadFlashRom)) * &H100
+                            FlashRom(UBound(FlashRom)).PageStartAddress = UBound(FlashRom) * &H100
+                            ReadFlashRom(UBound(ReadFlashRom)).PageStartAddress = UBound(ReadFlashRom) * &H100
                         Loop
                         ' Address &H10123 lands in page &H101 at offset &H23. Records may arrive
                         ' in any order here.
-                        FlashRom((CurrentAddress \ &H100)).data(CurrentAddress Mod &H100) = Val("&H" & Mid(tmp, 10 + i * 2, 2) & "&")
+                        FlashRom(CurrentAddress \ &H100).data(CurrentAddress Mod &H100) = Val("&H" & Mid(tmp, 10 + i * 2, 2) & "&")
                         CurrentAddress = CurrentAddress + 1
                     Next
 
